@@ -138,7 +138,7 @@ ProcError:
 
     Public Sub AddDocField(strField As String, strValue As String)
         Dim iCount As Integer
-        Dim oField As clsDSElement.cDocField
+        Dim oField As cDocField
 
         If String.IsNullOrEmpty(strValue) Then
             strValue = ""
