@@ -53,7 +53,7 @@ Namespace KHNetworkSecurity
         End Sub
 
         Public Shared Function FileGetCreationTimeUtc(sPath As String) As DateTime
-            Return File.GetCreationTimeUtc(sPath)
+            Return ToMicroseconds(File.GetCreationTimeUtc(sPath))
         End Function
 
         Public Shared Sub FileSetCreationTimeUtc(sPath As String, dTime As DateTime)
@@ -61,7 +61,7 @@ Namespace KHNetworkSecurity
         End Sub
 
         Public Shared Function FileGetLastAccessTimeUtc(sPath As String) As DateTime
-            Return File.GetLastAccessTimeUtc(sPath)
+            Return ToMicroseconds(File.GetLastAccessTimeUtc(sPath))
         End Function
 
         Public Shared Sub FileSetLastAccessTimeUtc(sPath As String, dTime As DateTime)
@@ -69,12 +69,20 @@ Namespace KHNetworkSecurity
         End Sub
 
         Public Shared Function FileGetLastWriteTimeUtc(sPath As String) As DateTime
-            Return File.GetLastWriteTimeUtc(sPath)
+            Return ToMicroseconds(File.GetLastWriteTimeUtc(sPath))
         End Function
 
         Public Shared Sub FileSetLastWriteTimeUtc(sPath As String, dTime As DateTime)
             File.SetLastWriteTimeUtc(sPath, dTime)
         End Sub
+
+        ''' <summary>
+        ''' Mono sets file times to the microsecond only, so the times read are cut to the same:
+        ''' a time that is read, set on another file and read there again stays equal.
+        ''' </summary>
+        Private Shared Function ToMicroseconds(dTime As DateTime) As DateTime
+            Return New DateTime(dTime.Ticks - dTime.Ticks Mod 10, dTime.Kind)
+        End Function
 
     End Class
 

@@ -9,7 +9,7 @@ Public Class IndexTests
         Dim oElement As New clsDSElement()
         oElement.DocName = sName
         oElement.DocDisplayName = Path.GetFileName(sName)
-        oElement.DocText = sText
+        If sText IsNot Nothing Then oElement.DocText = sText
         oElement.AddDocField("Author", sAuthor)
         Return oElement
     End Function
