@@ -33,7 +33,7 @@ Public Class Converter
 				End If
 				Dim asDirs() As String = System.IO.Directory.GetDirectories(msLogFile)
 				For Each sDir As String In asDirs
-					sFolder = sDir.Substring(sDir.LastIndexOf("\") + 1)
+					sFolder = System.IO.Path.GetFileName(sDir)
 					If sFolder <> DateTime.Today.ToString("yyyyMMdd") Then
 						Try
 							System.IO.Directory.Delete(sDir, True)

@@ -112,13 +112,19 @@ Public Class ConverterTests
     <Fact>
     Public Sub LogProcessWritesTheCallsToALogFile()
         Dim sFile As String = WriteFile("logged.txt", "text")
+        Dim sLogs As String = Path.Combine(Path.GetTempPath(), "KHFConverterLogs")
+        Dim sToday As String = Path.Combine(sLogs, DateTime.Today.ToString("yyyyMMdd"))
+        Directory.CreateDirectory(Path.Combine(sLogs, "20000101"))
+        Directory.CreateDirectory(sToday)
+        File.WriteAllText(Path.Combine(sToday, "other.txt"), "")
         Using oConverter As New Converter()
             oConverter.LogProcess = True
             oConverter.InputFile = sFile
             oConverter.Execute()
         End Using
-        Dim sLogs As String = Path.Combine(Path.GetTempPath(), "KHFConverterLogs", DateTime.Today.ToString("yyyyMMdd"))
-        Assert.Contains(Directory.GetFiles(sLogs), Function(sLog) File.ReadAllText(sLog).Contains("Set InputFile to: " & sFile & vbCrLf & "Execute start"))
+        Assert.False(Directory.Exists(Path.Combine(sLogs, "20000101")))
+        Assert.True(File.Exists(Path.Combine(sToday, "other.txt")))
+        Assert.Contains(Directory.GetFiles(sToday), Function(sLog) File.ReadAllText(sLog).Contains("Set InputFile to: " & sFile & vbCrLf & "Execute start"))
     End Sub
 
     <Fact>
