@@ -32,7 +32,7 @@ Public Class ConverterTests
         End Using
     End Function
 
-    Private Shared Function Extract(sFile As String) As TextExtractor
+    Friend Shared Function Extract(sFile As String) As TextExtractor
         Dim oExtractor As New TextExtractor()
         oExtractor.InputFile = sFile
         oExtractor.Execute()

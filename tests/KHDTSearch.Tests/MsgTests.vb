@@ -21,13 +21,6 @@ Public Class MsgTests
         Return sFile
     End Function
 
-    Private Shared Function Extract(sFile As String) As TextExtractor
-        Dim oExtractor As New TextExtractor()
-        oExtractor.InputFile = sFile
-        oExtractor.Execute()
-        Return oExtractor
-    End Function
-
     Private Shared Function DocText(sFile As String) As String
         Dim oElement As New clsDSElement()
         oElement.DocName = sFile
@@ -44,20 +37,16 @@ Public Class MsgTests
                 oMail.Attachments.Add(New MemoryStream(Encoding.UTF8.GetBytes("PICTURE BYTES")), "picture.png")
                 oMail.Attachments.Add(sNested)
             End Sub)
-        Dim oExtractor As TextExtractor = Extract(sMain)
+        Dim oExtractor As TextExtractor = ConverterTests.Extract(sMain)
         Assert.Equal(0, oExtractor.ErrorCount)
         Dim sHead As String = "From: alice@example.com" & vbCrLf & "To:  bob@example.com, carol@example.com" & vbCrLf & "Sent: 05 Mar 2024 10:20:30" & vbCrLf
         Assert.StartsWith(sHead & "Quarterly report" & vbCrLf & "Main body words", oExtractor.OutputString)
         Assert.Contains(vbCrLf & vbCrLf & "Attached text words" & vbCrLf & vbCrLf & sHead & "Inner subject" & vbCrLf & "Inner body words", oExtractor.OutputString)
         Assert.DoesNotContain("PICTURE", oExtractor.OutputString)
-        Assert.Equal("", Extract(WriteNoMessage()).OutputString)
+        Dim sNoMessage As String = Path.Combine(msFolder, "plain.msg")
+        File.WriteAllText(sNoMessage, "This is no message.")
+        Assert.Equal("", ConverterTests.Extract(sNoMessage).OutputString)
     End Sub
-
-    Private Function WriteNoMessage() As String
-        Dim sFile As String = Path.Combine(msFolder, "plain.msg")
-        File.WriteAllText(sFile, "This is no message.")
-        Return sFile
-    End Function
 
     <Fact>
     Public Sub MessageElementGetsHtmlWithItsHeaderAndAMirrorThatIsReused()
