@@ -85,8 +85,8 @@ Namespace dtSearch.Engine
                 aParts.Add(Render(sText, bHtml, bToHtml, oHits, nWord))
             End If
             If Not String.IsNullOrEmpty(InputText) Then aParts.Add(Render(InputText, LooksLikeHtml(InputText), bToHtml, oHits, nWord))
-            For Each sValue As String In FieldValues(InputFields)
-                aParts.Add(Render(sValue, False, bToHtml, oHits, nWord))
+            For Each oField As KeyValuePair(Of String, String) In FieldPairs(InputFields)
+                aParts.Add(Render(oField.Value, False, bToHtml, oHits, nWord))
             Next
             If Not bToHtml Then Return String.Join(vbCrLf, aParts)
             Return "<html><body>" & String.Join("<br>" & vbCrLf, aParts) & "</body></html>"

@@ -70,12 +70,7 @@ Namespace dtSearch.Engine
                     .Created = oSource.DocCreatedDate,
                     .Modified = oSource.DocModifiedDate,
                     .Words = IndexWords(sText, bHtml, oSource.DocFields).ToArray()}
-                Dim asFields As String() = If(oSource.DocFields, "").Split(ControlChars.Tab)
-                For nField As Integer = 0 To asFields.Length - 2 Step 2
-                    If StoredFields.Contains(asFields(nField), StringComparer.OrdinalIgnoreCase) Then
-                        oDoc.Fields.Add(New KeyValuePair(Of String, String)(asFields(nField), asFields(nField + 1)))
-                    End If
-                Next
+                oDoc.Fields.AddRange(FieldPairs(oSource.DocFields).Where(Function(oField) StoredFields.Contains(oField.Key, StringComparer.OrdinalIgnoreCase)))
                 Dim nOld As Integer = oIndex.Docs.FindIndex(Function(oOld) String.Equals(oOld.Name, oDoc.Name, StringComparison.OrdinalIgnoreCase))
                 If nOld >= 0 Then
                     oIndex.Docs(nOld) = oDoc

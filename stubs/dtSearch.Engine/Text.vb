@@ -137,16 +137,19 @@ Namespace dtSearch.Engine
         ''' </summary>
         Public Function IndexWords(sText As String, bHtml As Boolean, sFields As String) As List(Of String)
             Dim aWords As List(Of String) = Words(sText, bHtml).Select(Function(oWord) oWord.Text.ToLowerInvariant()).ToList()
-            For Each sValue As String In FieldValues(sFields)
-                aWords.AddRange(Words(sValue, False).Select(Function(oWord) oWord.Text.ToLowerInvariant()))
+            For Each oField As KeyValuePair(Of String, String) In FieldPairs(sFields)
+                aWords.AddRange(Words(oField.Value, False).Select(Function(oWord) oWord.Text.ToLowerInvariant()))
             Next
             Return aWords
         End Function
 
-        Public Iterator Function FieldValues(sFields As String) As IEnumerable(Of String)
+        ''' <summary>
+        ''' The name, value pairs of tab-separated fields: name, value, name, value.
+        ''' </summary>
+        Public Iterator Function FieldPairs(sFields As String) As IEnumerable(Of KeyValuePair(Of String, String))
             Dim asFields As String() = If(sFields, "").Split(ControlChars.Tab)
             For nField As Integer = 1 To asFields.Length - 1 Step 2
-                Yield asFields(nField)
+                Yield New KeyValuePair(Of String, String)(asFields(nField - 1), asFields(nField))
             Next
         End Function
 
