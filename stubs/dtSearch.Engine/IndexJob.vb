@@ -52,6 +52,10 @@ Namespace dtSearch.Engine
         Private Function AddDocuments(oIndex As IndexFile) As Integer
             Dim oSource As DataSource = DataSourceToIndex
             Dim nAdded As Integer = 0
+            Dim oPlaces As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+            For nDoc As Integer = 0 To oIndex.Docs.Count - 1
+                oPlaces(oIndex.Docs(nDoc).Name) = nDoc
+            Next
             oSource.Rewind()
             Do While oSource.GetNextDoc()
                 Dim sText As String = If(oSource.DocText, "")
@@ -71,10 +75,11 @@ Namespace dtSearch.Engine
                     .Modified = oSource.DocModifiedDate,
                     .Words = IndexWords(sText, bHtml, oSource.DocFields).ToArray()}
                 oDoc.Fields.AddRange(FieldPairs(oSource.DocFields).Where(Function(oField) StoredFields.Contains(oField.Key, StringComparer.OrdinalIgnoreCase)))
-                Dim nOld As Integer = oIndex.Docs.FindIndex(Function(oOld) String.Equals(oOld.Name, oDoc.Name, StringComparison.OrdinalIgnoreCase))
-                If nOld >= 0 Then
+                Dim nOld As Integer
+                If oPlaces.TryGetValue(oDoc.Name, nOld) Then
                     oIndex.Docs(nOld) = oDoc
                 Else
+                    oPlaces(oDoc.Name) = oIndex.Docs.Count
                     oIndex.Docs.Add(oDoc)
                 End If
                 nAdded += 1
