@@ -846,13 +846,13 @@ Public Class Converter
 						'need to find the end of the next table after the start of the next table
 						bFound = True
 						Do Until bFound = False
-							iCheck = sOriginal.IndexOf("</table>", iEndTable, StringComparison.CurrentCultureIgnoreCase)
+							iCheck = sOriginal.IndexOf("</table>", iEndTable + 1, StringComparison.CurrentCultureIgnoreCase)
 							If iCheck < 0 Then
 								sOriginal = sOriginal.Substring(0, iTableFind)
 								bFound = False
-								' Setting this to 0 makes the outer loop run again over the
-								' shortened text, starting at position 0.
-								iTableFind = 0
+								' The outer loop runs again over the shortened text, from its first
+								' table.
+								iTableFind = sOriginal.IndexOf("<table", StringComparison.CurrentCultureIgnoreCase)
 							Else
 								bFound = False
 

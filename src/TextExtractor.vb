@@ -151,6 +151,8 @@ Public Class TextExtractor
             Catch ex As Exception
             End Try
 
+            'A message that could not be read goes to the catch block like any other failure
+            If oMsg Is Nothing Then Throw New IOException("The message could not be read: " & msInputFile)
             'Set this here in case exception thrown below and code jumps to catch block
             converted = True
         Catch ex As Exception
@@ -222,6 +224,8 @@ Public Class TextExtractor
                 Catch ex As Exception
                 End Try
 
+                'A message that could not be read goes to the catch block like any other failure
+                If oMsg Is Nothing Then Throw New IOException("The message could not be read: " & msInputFile)
                 'Set this here in case exception thrown below and code jumps to catch block
                 converted = True
             Catch ex As Exception
@@ -258,6 +262,9 @@ Public Class TextExtractor
                 Try
                     msOutputString = GetMessageText(oMsg)
                 Catch ex As Exception
+                    mlErrorCount += 1
+                    If msErrors <> "" Then msErrors &= vbCrLf
+                    msErrors &= ex.ToString & ": " & ex.Message
                 End Try
             End If
             Try
@@ -376,6 +383,10 @@ Public Class TextExtractor
             Dim oExtractor As New TextExtractor
             oExtractor.InputFile = strFrom
             oExtractor.Execute()
+            Try
+                DeleteFileHard(strFrom)
+            Catch ex As Exception
+            End Try
 
             'Detect and return error if extraction failed
             If oExtractor.ErrorCount > 0 Then

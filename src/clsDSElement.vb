@@ -435,6 +435,12 @@ ProcError:
                     ' The temporary file is written only to serve as converter input and is
                     ' removed once OutputString has been read.
                     NetworkSecurity.DeleteFileHard(strTempFilename) 'network secured
+                    Try
+                        ' The empty file that GetTempFileName made to reserve the name goes too.
+                        NetworkSecurity.DeleteFileHard(IO.Path.ChangeExtension(strTempFilename, Nothing))
+                    Catch ex As Exception
+
+                    End Try
                 Else
                     mstrDocText = ""
                 End If
@@ -477,6 +483,12 @@ ProcError:
 
                     End Try
                     NetworkSecurity.DeleteFileHard(strTempFilename) 'network secured
+                    Try
+                        ' The empty file that GetTempFileName made to reserve the name goes too.
+                        NetworkSecurity.DeleteFileHard(IO.Path.ChangeExtension(strTempFilename, Nothing))
+                    Catch ex As Exception
+
+                    End Try
                     System.GC.Collect() 'Release reference to temp file (for garbage collector)
                 Else
                     mstrDocText = ""
@@ -532,7 +544,7 @@ ProcError:
                     strHeader = strHeader & "<br>"
                 End If
             Next
-            strHeader = strHeader & vbNewLine & "        </TD>"
+            strHeader = strHeader & "<!-- field: --></span>" & vbNewLine & "        </TD>"
             strHeader = strHeader & vbNewLine & "    </TR>"
             strHeader = strHeader & vbNewLine & ""
             strHeader = strHeader & vbNewLine & "    <TR>"

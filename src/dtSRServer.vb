@@ -85,6 +85,8 @@ Public Class cServer
             If nMem > 8191 Then
                 Dim s As String = oReturnDL.Code(0).ToString
                 s += ": " + oReturnDL.Message(0)
+                Try : oReturnDL.Dispose() : Catch : End Try
+                Try : oJ.Dispose() : Catch : End Try
                 Return False
             End If
 
@@ -154,6 +156,8 @@ Public Class cServer
             If nMem > 8191 Then
                 Dim s As String = oReturnDL.Code(0).ToString
                 s += ": " + oReturnDL.Message(0)
+                Try : oReturnDL.Dispose() : Catch : End Try
+                Try : oJ.Dispose() : Catch : End Try
                 Return False
             End If
 
@@ -236,6 +240,8 @@ Public Class cServer
             If nMem > 8191 Then
                 Dim s As String = oReturnDL.Code(0).ToString
                 s += " - " + oReturnDL.Message(0)
+                Try : oReturnDL.Dispose() : Catch : End Try
+                Try : oJ.Dispose() : Catch : End Try
                 Return False
             End If
 
@@ -305,6 +311,7 @@ Public Class cServer
                 oJ.MaxMemToUseMB = nMem
                 oJ.Execute()
             Catch ex As Exception
+                Try : oJ.Dispose() : Catch : End Try
                 oJ = Nothing
                 Return False
             End Try
@@ -315,6 +322,8 @@ Public Class cServer
             If nMem > 8191 Then
                 Dim s As String = oReturnDL.Code(0).ToString
                 s += " - " + oReturnDL.Message(0)
+                Try : oReturnDL.Dispose() : Catch : End Try
+                Try : oJ.Dispose() : Catch : End Try
                 Return False
             End If
 

@@ -87,6 +87,9 @@ Public Class ConverterTests
         Dim sTables As String = "<p>intro</p><table><tr><td>one</td></tr></table><p>mid</p><table><tr><td>two</td></tr></table>"
         Assert.Equal("<html><body><p>intro</p><table><tr><td>one</td></tr></table><p>mid</p>" & Notice,
                      Convert(WriteFile("tables.htm", sTables), 226, "", 12 + sTables.IndexOf("two")))
+        Dim sNested As String = "<p>intro</p><table><tr><td>one</td></tr></table><table><tr><td><table><tr><td>in</td></tr></table>outer</td></tr></table>"
+        Assert.Equal("<html><body><p>intro</p><table><tr><td>one</td></tr></table>" & Notice,
+                     Convert(WriteFile("nested.htm", sNested), 226, "", 12 + sNested.IndexOf("outer") + 3))
         Dim sTag As String = "<p>intro</p><p class=""x"">end</p>"
         Assert.Equal("<html><body><p>intro</p>" & Notice, Convert(WriteFile("tag.htm", sTag), 226, "", 12 + sTag.IndexOf("class")))
     End Sub

@@ -21,10 +21,19 @@ Public Class MsgTests
         Return sFile
     End Function
 
+    ''' <summary>
+    ''' The temp folder's files that the message jobs make: temp names and attachments written out.
+    ''' </summary>
+    Private Shared Function TempFiles() As String()
+        Return Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp").Concat(Directory.GetFiles(Path.GetTempPath(), "????????-????-????-????-*")).ToArray()
+    End Function
+
     Private Shared Function DocText(sFile As String) As String
+        Dim asTemp As String() = TempFiles()
         Dim oElement As New clsDSElement()
         oElement.DocName = sFile
         Assert.False(oElement.DocIsFile())
+        Assert.Empty(TempFiles().Except(asTemp))
         Return oElement.DocText
     End Function
 
@@ -37,15 +46,24 @@ Public Class MsgTests
                 oMail.Attachments.Add(New MemoryStream(Encoding.UTF8.GetBytes("PICTURE BYTES")), "picture.png")
                 oMail.Attachments.Add(sNested)
             End Sub)
+        Dim asTemp As String() = TempFiles()
         Dim oExtractor As TextExtractor = ConverterTests.Extract(sMain)
         Assert.Equal(0, oExtractor.ErrorCount)
+        Assert.Empty(TempFiles().Except(asTemp))
         Dim sHead As String = "From: alice@example.com" & vbCrLf & "To:  bob@example.com, carol@example.com" & vbCrLf & "Sent: 05 Mar 2024 10:20:30" & vbCrLf
         Assert.StartsWith(sHead & "Quarterly report" & vbCrLf & "Main body words", oExtractor.OutputString)
         Assert.Contains(vbCrLf & vbCrLf & "Attached text words" & vbCrLf & vbCrLf & sHead & "Inner subject" & vbCrLf & "Inner body words", oExtractor.OutputString)
         Assert.DoesNotContain("PICTURE", oExtractor.OutputString)
         Dim sNoMessage As String = Path.Combine(msFolder, "plain.msg")
         File.WriteAllText(sNoMessage, "This is no message.")
-        Assert.Equal("", ConverterTests.Extract(sNoMessage).OutputString)
+        Dim oNoMessage As TextExtractor = ConverterTests.Extract(sNoMessage)
+        Assert.Equal(2, oNoMessage.ErrorCount)
+        Assert.Equal("", oNoMessage.OutputString)
+        ' An attachment whose name is too long for the temp folder cannot be written out.
+        Dim sLongName As String = MakeMsg("long.msg", "Long", "Body", Sub(oMail) oMail.Attachments.Add(New MemoryStream(Encoding.UTF8.GetBytes("text")), New String("n"c, 240) & ".txt"))
+        Dim oLongName As TextExtractor = ConverterTests.Extract(sLongName)
+        Assert.Equal(1, oLongName.ErrorCount)
+        Assert.Equal("", oLongName.OutputString)
     End Sub
 
     <Fact>
