@@ -1,7 +1,7 @@
 Imports System.Net.Mail
 Imports System.IO
-Imports dtSearchNetApi4_kh
-Imports MsgRdrKH.Extractor
+Imports dtSearch.Engine
+Imports iwantedue.OutlookStorage
 Imports KHNetworkSecurity.NetworkSecurity
 Imports System.Xml.Serialization
 ''' <summary>
