@@ -157,7 +157,7 @@ Public Class Converter
 					If String.IsNullOrEmpty(oResult) Then
 						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputFields: (empty)" & vbCrLf)
 					Else
-						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputFields: " & oResult.ToString & vbCrLf)
+						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputFields: " & oResult & vbCrLf)
 					End If
 				End If
 				Return oResult
@@ -196,7 +196,7 @@ Public Class Converter
 					If String.IsNullOrEmpty(oResult) Then
 						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputText: (empty)" & vbCrLf)
 					Else
-						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputText: " & oResult.ToString & vbCrLf)
+						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputText: " & oResult & vbCrLf)
 					End If
 				End If
 				Return oResult
@@ -306,7 +306,7 @@ Public Class Converter
 					If String.IsNullOrEmpty(oResult) Then
 						NetworkSecurity.FileAppendAllText(msLogFile, "Got AlphabetLocation: (empty)" & vbCrLf)
 					Else
-						NetworkSecurity.FileAppendAllText(msLogFile, "Got AlphabetLocation: " & oResult.ToString & vbCrLf)
+						NetworkSecurity.FileAppendAllText(msLogFile, "Got AlphabetLocation: " & oResult & vbCrLf)
 					End If
 				End If
 				Return oResult
@@ -387,7 +387,7 @@ Public Class Converter
 					If String.IsNullOrEmpty(oResult) Then
 						NetworkSecurity.FileAppendAllText(msLogFile, "Got OutputFile: (empty)" & vbCrLf)
 					Else
-						NetworkSecurity.FileAppendAllText(msLogFile, "Got OutputFile: " & oResult.ToString & vbCrLf)
+						NetworkSecurity.FileAppendAllText(msLogFile, "Got OutputFile: " & oResult & vbCrLf)
 						Try
 							If NetworkSecurity.FileExists(oResult) Then
 								NetworkSecurity.FileAppendAllText(msLogFile, "   === File already exists" & vbCrLf)

@@ -387,7 +387,6 @@ ProcError:
     Private Sub SetHTMLBody(oMsg As iwantedue.OutlookStorage.Message)
         '
         If mstrDocText = "" Then
-            Dim strString As StringBuilder
             Dim strTempFilename As String
             Dim strRTF As String
             Dim intPosition As Integer
@@ -397,18 +396,14 @@ ProcError:
             strRTF = oMsg.BodyRTF()
             'RTF save
             If strRTF <> "" Then
-                strString = New StringBuilder(strRTF)
                 strTempFilename = IO.Path.GetTempFileName & ".rtf"
                 Dim wrt As IO.StreamWriter = New IO.StreamWriter(strTempFilename)
-                wrt.Write(strString.ToString)
+                wrt.Write(strRTF)
                 wrt.Dispose()
-                strString = Nothing
                 Dim blnTempFileExists As Boolean = False
                 Try
                     blnTempFileExists = NetworkSecurity.FileExists(strTempFilename) 'network secured
                 Catch ex As Exception
-                    Dim test As Exception
-                    test = ex
                 End Try
 
                 If blnTempFileExists Then
@@ -447,18 +442,14 @@ ProcError:
                 System.GC.Collect() 'Release reference to temp file (for garbage collector)
             Else
                 strRTF = oMsg.BodyText
-                strString = New StringBuilder(strRTF)
                 strTempFilename = IO.Path.GetTempFileName & ".txt"
                 Dim wrt As IO.StreamWriter = New IO.StreamWriter(strTempFilename)
-                wrt.Write(strString.ToString)
+                wrt.Write(strRTF)
                 wrt.Dispose()
-                strString = Nothing
                 Dim blnTempFileExists As Boolean = False
                 Try
                     blnTempFileExists = NetworkSecurity.FileExists(strTempFilename) 'network secured
                 Catch ex As Exception
-                    Dim test As Exception
-                    test = ex
                 End Try
 
                 If blnTempFileExists Then
@@ -495,7 +486,6 @@ ProcError:
                 End If
             End If
 
-            intPosition = InStr(mstrDocText, "<!-- field: Filename -->", CompareMethod.Text)
             intPosition = mstrDocText.IndexOf("<!-- field: Filename -->", StringComparison.CurrentCultureIgnoreCase)
             ' Removes the whole table holding the Filename field marker, from the last "<table"
             ' before the marker through "</table>". The 8 added to the end index is the length of
@@ -563,7 +553,6 @@ ProcError:
             strHeader = strHeader & vbNewLine & "<!-- ]] Fields-->"
             '
             Dim intPosition As Integer
-            intPosition = InStr(1, mstrDocText, "<BODY", CompareMethod.Text)
             intPosition = mstrDocText.IndexOf("<BODY", StringComparison.CurrentCultureIgnoreCase)
             ' The header is placed right after the ">" that closes the opening BODY tag. With no
             ' "<BODY" in the text, the body is returned unchanged and has no header.

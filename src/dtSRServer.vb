@@ -83,8 +83,6 @@ Public Class cServer
             If oReturnDL.Count = 0 Then Exit Do
 
             If nMem > 8191 Then
-                Dim s As String = oReturnDL.Code(0).ToString
-                s += ": " + oReturnDL.Message(0)
                 Try : oReturnDL.Dispose() : Catch : End Try
                 Try : oJ.Dispose() : Catch : End Try
                 Return False
@@ -154,8 +152,6 @@ Public Class cServer
             If oReturnDL.Count = 0 Then Exit Do
 
             If nMem > 8191 Then
-                Dim s As String = oReturnDL.Code(0).ToString
-                s += ": " + oReturnDL.Message(0)
                 Try : oReturnDL.Dispose() : Catch : End Try
                 Try : oJ.Dispose() : Catch : End Try
                 Return False
@@ -238,8 +234,6 @@ Public Class cServer
             If Not bFound Then Exit Do
 
             If nMem > 8191 Then
-                Dim s As String = oReturnDL.Code(0).ToString
-                s += " - " + oReturnDL.Message(0)
                 Try : oReturnDL.Dispose() : Catch : End Try
                 Try : oJ.Dispose() : Catch : End Try
                 Return False
@@ -320,8 +314,6 @@ Public Class cServer
             If oReturnDL.Count = 0 Then Exit Do
 
             If nMem > 8191 Then
-                Dim s As String = oReturnDL.Code(0).ToString
-                s += " - " + oReturnDL.Message(0)
                 Try : oReturnDL.Dispose() : Catch : End Try
                 Try : oJ.Dispose() : Catch : End Try
                 Return False
@@ -353,7 +345,7 @@ Public Class cWordListBuilder
 
     Public Function OpenIndex(sIndex As String) As Boolean
         Try
-            OpenIndex = CStr(moWLB.OpenIndex(sIndex))
+            OpenIndex = moWLB.OpenIndex(sIndex)
         Catch ex As Exception
             OpenIndex = False
         End Try
