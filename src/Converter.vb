@@ -454,7 +454,7 @@ Public Class Converter
 					Dim eFormat As Engine.OutputFormats = moDTConverter.OutputFormat
 					' Only these two format values get the HTML repair. Any other format is
 					' returned as the engine produced it, even when a maximum size is set.
-					If CInt(eFormat) = 226 OrElse CInt(eFormat) = 256 Then
+					If eFormat = Engine.OutputFormats.itHTML OrElse eFormat = 256 Then
 						If mbLog Then
 							NetworkSecurity.FileAppendAllText(msLogFile, "Get OutputString - correct truncated HTML start" & vbCrLf)
 						End If

@@ -410,7 +410,7 @@ ProcError:
                     ' Convert RTF to HTML
                     Dim objConverter As New Converter()
                     objConverter.InputFile = strTempFilename
-                    objConverter.OutputFormat = 226
+                    objConverter.OutputFormat = dtSearch.Engine.OutputFormats.itHTML
                     objConverter.OutputToString = True
                     objConverter.Execute()
                     mstrDocText = objConverter.OutputString
@@ -456,7 +456,7 @@ ProcError:
                     ' Convert TEXT to HTML
                     Dim objConverter As New Converter()
                     objConverter.InputFile = strTempFilename
-                    objConverter.OutputFormat = 226
+                    objConverter.OutputFormat = dtSearch.Engine.OutputFormats.itHTML
                     objConverter.OutputToString = True
                     objConverter.Execute()
                     mstrDocText = objConverter.OutputString
