@@ -152,15 +152,15 @@ Public Class Converter
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "Get InputFields" & vbCrLf)
 				End If
-				Dim oResult As String = moDTConverter.InputFields
+				Dim sResult As String = moDTConverter.InputFields
 				If mbLog Then
-					If String.IsNullOrEmpty(oResult) Then
+					If String.IsNullOrEmpty(sResult) Then
 						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputFields: (empty)" & vbCrLf)
 					Else
-						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputFields: " & oResult & vbCrLf)
+						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputFields: " & sResult & vbCrLf)
 					End If
 				End If
-				Return oResult
+				Return sResult
 			Catch ex As Exception
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "error in Get InputFields: " & ex.Message & vbCrLf & ex.ToString & vbCrLf)
@@ -191,15 +191,15 @@ Public Class Converter
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "Get InputText" & vbCrLf)
 				End If
-				Dim oResult As String = moDTConverter.InputText
+				Dim sResult As String = moDTConverter.InputText
 				If mbLog Then
-					If String.IsNullOrEmpty(oResult) Then
+					If String.IsNullOrEmpty(sResult) Then
 						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputText: (empty)" & vbCrLf)
 					Else
-						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputText: " & oResult & vbCrLf)
+						NetworkSecurity.FileAppendAllText(msLogFile, "Got InputText: " & sResult & vbCrLf)
 					End If
 				End If
-				Return oResult
+				Return sResult
 			Catch ex As Exception
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "error in Get InputText: " & ex.Message & vbCrLf & ex.ToString & vbCrLf)
@@ -230,16 +230,16 @@ Public Class Converter
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "Get Hits" & vbCrLf)
 				End If
-				Dim at() As Integer = moDTConverter.Hits
+				Dim aHits() As Integer = moDTConverter.Hits
 				Dim iHit As Integer
 				Dim sResult As String = ""
 				' The numbers are joined with single spaces, e.g. {3, 7} gives "3 7". The setter
 				' accepts this form, so the value round-trips.
-				For iHit = 0 To at.Length - 1
+				For iHit = 0 To aHits.Length - 1
 					If sResult <> "" Then
 						sResult = sResult & " "
 					End If
-					sResult = sResult & at(iHit).ToString
+					sResult = sResult & aHits(iHit).ToString
 				Next
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "Got Hits: " & sResult & vbCrLf)
@@ -263,7 +263,7 @@ Public Class Converter
 					End If
 				End If
 				Dim asVals() As String
-				Dim at(-1) As Integer
+				Dim aHits(-1) As Integer
 				' The value is split on single spaces. Empty pieces from repeated spaces are
 				' skipped, and tokens that are not numbers are dropped. A literal -1 is also
 				' dropped, because -1 marks a failed parse. For example, "3 x  7 -1" sends {3, 7}
@@ -280,12 +280,12 @@ Public Class Converter
 						Catch ex As Exception
 						End Try
 						If iChk <> -1 Then
-							Array.Resize(at, at.Length + 1)
-							at(at.Length - 1) = iChk
+							Array.Resize(aHits, aHits.Length + 1)
+							aHits(aHits.Length - 1) = iChk
 						End If
 					End If
 				Next
-				moDTConverter.Hits = at
+				moDTConverter.Hits = aHits
 			Catch ex As Exception
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "error in Set Hits: " & ex.Message & vbCrLf & ex.ToString & vbCrLf)
@@ -301,15 +301,15 @@ Public Class Converter
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "Get AlphabetLocation" & vbCrLf)
 				End If
-				Dim oResult As String = moDTConverter.AlphabetLocation
+				Dim sResult As String = moDTConverter.AlphabetLocation
 				If mbLog Then
-					If String.IsNullOrEmpty(oResult) Then
+					If String.IsNullOrEmpty(sResult) Then
 						NetworkSecurity.FileAppendAllText(msLogFile, "Got AlphabetLocation: (empty)" & vbCrLf)
 					Else
-						NetworkSecurity.FileAppendAllText(msLogFile, "Got AlphabetLocation: " & oResult & vbCrLf)
+						NetworkSecurity.FileAppendAllText(msLogFile, "Got AlphabetLocation: " & sResult & vbCrLf)
 					End If
 				End If
-				Return oResult
+				Return sResult
 			Catch ex As Exception
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "error in Get AlphabetLocation: " & ex.Message & vbCrLf & ex.ToString & vbCrLf)
@@ -382,14 +382,14 @@ Public Class Converter
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "Get OutputFile" & vbCrLf)
 				End If
-				Dim oResult As String = moDTConverter.OutputFile
+				Dim sResult As String = moDTConverter.OutputFile
 				If mbLog Then
-					If String.IsNullOrEmpty(oResult) Then
+					If String.IsNullOrEmpty(sResult) Then
 						NetworkSecurity.FileAppendAllText(msLogFile, "Got OutputFile: (empty)" & vbCrLf)
 					Else
-						NetworkSecurity.FileAppendAllText(msLogFile, "Got OutputFile: " & oResult & vbCrLf)
+						NetworkSecurity.FileAppendAllText(msLogFile, "Got OutputFile: " & sResult & vbCrLf)
 						Try
-							If NetworkSecurity.FileExists(oResult) Then
+							If NetworkSecurity.FileExists(sResult) Then
 								NetworkSecurity.FileAppendAllText(msLogFile, "   === File already exists" & vbCrLf)
 							End If
 						Catch ex As Exception
@@ -397,7 +397,7 @@ Public Class Converter
 						End Try
 					End If
 				End If
-				Return oResult
+				Return sResult
 			Catch ex As Exception
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "error in Get OutputFile: " & ex.Message & vbCrLf & ex.ToString & vbCrLf)
@@ -435,17 +435,17 @@ Public Class Converter
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "Get OutputString" & vbCrLf)
 				End If
-				Dim oResult As String = moDTConverter.OutputString
+				Dim sResult As String = moDTConverter.OutputString
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "Got OutputString" & vbCrLf)
 				End If
 				' A null result from the engine is returned as "". Callers never receive Nothing
 				' from this getter.
-				If String.IsNullOrEmpty(oResult) Then
+				If String.IsNullOrEmpty(sResult) Then
 					If mbLog Then
 						NetworkSecurity.FileAppendAllText(msLogFile, "Get OutputString - Empty String Returned" & vbCrLf)
 					End If
-					oResult = ""
+					sResult = ""
 				End If
 				If moDTConverter.OutputStringMaxSize > 0 Then
 					If mbLog Then
@@ -458,7 +458,7 @@ Public Class Converter
 						If mbLog Then
 							NetworkSecurity.FileAppendAllText(msLogFile, "Get OutputString - correct truncated HTML start" & vbCrLf)
 						End If
-						oResult = CorrectTruncatedHTML(oResult)
+						sResult = CorrectTruncatedHTML(sResult)
 						If mbLog Then
 							NetworkSecurity.FileAppendAllText(msLogFile, "Get OutputString - correct truncated HTML end" & vbCrLf)
 						End If
@@ -468,7 +468,7 @@ Public Class Converter
 						NetworkSecurity.FileAppendAllText(msLogFile, "Get OutputString - max size is 0" & vbCrLf)
 					End If
 				End If
-				Return oResult
+				Return sResult
 			Catch ex As Exception
 				If mbLog Then
 					NetworkSecurity.FileAppendAllText(msLogFile, "error in Get OutputString: " & ex.Message & vbCrLf & ex.ToString & vbCrLf)
