@@ -100,7 +100,7 @@ Public Class TextExtractor
         Try
             'MSG test 1 of 2
             '-------------------------------
-            Dim tstr As FileStream = Nothing
+            Dim oStream As FileStream = Nothing
             ' The message is parsed from a temp copy, so the source file is only read by the
             ' copy step. The stream is closed and the copy deleted before the text is built.
             strFile = Path.GetTempFileName
@@ -111,30 +111,30 @@ Public Class TextExtractor
             End Try
             If FileExists(strFile) Then
                 Try
-                    tstr = System.IO.File.OpenRead(strFile)
+                    oStream = System.IO.File.OpenRead(strFile)
                 Catch ex As Exception
                     'Try other method
                 End Try
             End If
 
-            If tstr IsNot Nothing Then
+            If oStream IsNot Nothing Then
                 Try
-                    oMsg = New iwantedue.OutlookStorage.Message(tstr)
+                    oMsg = New iwantedue.OutlookStorage.Message(oStream)
                 Catch ex As Exception
                     'Try other method
                 End Try
             End If
 
-            If tstr IsNot Nothing Then
+            If oStream IsNot Nothing Then
                 Try
-                    tstr.Close()
+                    oStream.Close()
                 Catch ex As Exception
                 End Try
                 Try
-                    tstr.Dispose()
+                    oStream.Dispose()
                 Catch ex As Exception
                 End Try
-                tstr = Nothing
+                oStream = Nothing
             End If
 
             Try
@@ -178,7 +178,7 @@ Public Class TextExtractor
 
                 'MSG test 2 of 2
                 '-------------------------------
-                Dim tstr As FileStream = Nothing
+                Dim oStream As FileStream = Nothing
                 strFile = Path.GetTempFileName
                 Try
                     KHNetworkSecurity.NetworkSecurity.FileCopy(msInputFile, strFile, False, False)
@@ -187,27 +187,27 @@ Public Class TextExtractor
                 End Try
                 If FileExists(strFile) Then
                     Try
-                        tstr = System.IO.File.OpenRead(strFile)
+                        oStream = System.IO.File.OpenRead(strFile)
                     Catch ex As Exception
                         'Try other method
                     End Try
                 End If
 
-                If tstr IsNot Nothing Then
+                If oStream IsNot Nothing Then
                     Try
-                        oMsg = New iwantedue.OutlookStorage.Message(tstr)
+                        oMsg = New iwantedue.OutlookStorage.Message(oStream)
                     Catch ex As Exception
                         'Try other method
                     End Try
                     Try
-                        tstr.Close()
+                        oStream.Close()
                     Catch ex As Exception
                     End Try
                     Try
-                        tstr.Dispose()
+                        oStream.Dispose()
                     Catch ex As Exception
                     End Try
-                    tstr = Nothing
+                    oStream = Nothing
                 End If
 
                 Try
@@ -299,23 +299,23 @@ Public Class TextExtractor
         Dim x As Integer
 
         ' The non-LDAP address is preferred. The From value is used only when that is empty.
-        Dim strFrom As String = oMsg.FromAddressNOLDAP
-        If String.IsNullOrEmpty(strFrom) Then strFrom = ""
-        If strFrom = "" Then strFrom = oMsg.From
-        If String.IsNullOrEmpty(strFrom) Then strFrom = ""
-        strText = "From: " & strFrom & vbCrLf
+        Dim strValue As String = oMsg.FromAddressNOLDAP
+        If String.IsNullOrEmpty(strValue) Then strValue = ""
+        If strValue = "" Then strValue = oMsg.From
+        If String.IsNullOrEmpty(strValue) Then strValue = ""
+        strText = "From: " & strValue & vbCrLf
 
         strText &= "To:  "
 
         Dim lngRecipientCount As Integer = 0
         For Each oRecipient As iwantedue.OutlookStorage.Recipient In oMsg.Recipients
-            strFrom = oRecipient.EmailNOLDAP
+            strValue = oRecipient.EmailNOLDAP
 
-            If String.IsNullOrEmpty(strFrom) Then strFrom = ""
-            If strFrom = "" Then strFrom = oRecipient.DisplayName
-            If String.IsNullOrEmpty(strFrom) Then strFrom = ""
-            If strFrom <> "" Then
-                strText &= strFrom & ", "
+            If String.IsNullOrEmpty(strValue) Then strValue = ""
+            If strValue = "" Then strValue = oRecipient.DisplayName
+            If String.IsNullOrEmpty(strValue) Then strValue = ""
+            If strValue <> "" Then
+                strText &= strValue & ", "
                 lngRecipientCount += 1
             End If
         Next
@@ -324,36 +324,36 @@ Public Class TextExtractor
         If lngRecipientCount > 0 Then strText = strText.Substring(0, strText.Length - 2)
         strText &= vbCrLf
 
-        strFrom = ""
+        strValue = ""
         Try
             ' The month name follows the current culture. If reading the time throws, the Sent
             ' line is left blank.
-            strFrom = oMsg.ReceivedOrSentTime.ToString("dd MMM yyyy HH:mm:ss")
+            strValue = oMsg.ReceivedOrSentTime.ToString("dd MMM yyyy HH:mm:ss")
         Catch ex As Exception
         End Try
-        If String.IsNullOrEmpty(strFrom) Then strFrom = ""
-        strText &= "Sent: " & strFrom
+        If String.IsNullOrEmpty(strValue) Then strValue = ""
+        strText &= "Sent: " & strValue
 
         strText &= vbCrLf
 
-        strFrom = ""
+        strValue = ""
         Try
             ' The subject is written on its own line with no label.
-            strFrom = oMsg.Subject
+            strValue = oMsg.Subject
         Catch ex As Exception
         End Try
-        strText &= strFrom
+        strText &= strValue
 
         strText &= vbCrLf
 
         strText &= oMsg.BodyText
 
         For x = 0 To oMsg.Attachments.Count - 1
-            strFrom = oMsg.Attachments.Item(x).Filename
-            If String.IsNullOrEmpty(strFrom) Then strFrom = ""
+            strValue = oMsg.Attachments.Item(x).Filename
+            If String.IsNullOrEmpty(strValue) Then strValue = ""
             Dim strExt As String
-            If strFrom.LastIndexOf(".") >= 0 Then
-                strExt = strFrom.Substring(strFrom.LastIndexOf(".") + 1).ToLower
+            If strValue.LastIndexOf(".") >= 0 Then
+                strExt = strValue.Substring(strValue.LastIndexOf(".") + 1).ToLower
             Else
                 strExt = ""
             End If
@@ -371,8 +371,8 @@ Public Class TextExtractor
             ' GetFileName keeps only the name part, so the file is written into the temp
             ' folder. The GUID prefix keeps attachments with the same name from overwriting
             ' each other.
-            strFrom = System.IO.Path.GetTempPath & Guid.NewGuid().ToString & System.IO.Path.GetFileName(strFrom)
-            Dim oFileStream As System.IO.FileStream = System.IO.File.Open(strFrom, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+            strValue = System.IO.Path.GetTempPath & Guid.NewGuid().ToString & System.IO.Path.GetFileName(strValue)
+            Dim oFileStream As System.IO.FileStream = System.IO.File.Open(strValue, System.IO.FileMode.Create, System.IO.FileAccess.Write)
             oFileStream.Write(oMsg.Attachments.Item(x).Data, 0, oMsg.Attachments.Item(x).Data.Length)
             oFileStream.Close()
             oFileStream.Dispose()
@@ -381,10 +381,10 @@ Public Class TextExtractor
             ' through the message path again, and other types go through the search engine
             ' converter.
             Dim oExtractor As New TextExtractor
-            oExtractor.InputFile = strFrom
+            oExtractor.InputFile = strValue
             oExtractor.Execute()
             Try
-                DeleteFileHard(strFrom)
+                DeleteFileHard(strValue)
             Catch ex As Exception
             End Try
 
