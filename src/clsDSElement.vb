@@ -27,8 +27,8 @@ Partial Public Class clsDSElement
             ' The list is built once, on first read, and later AddDocField calls do not change it.
             If mStoreFields Is Nothing Then
                 mStoreFields = New List(Of String)
-                For Each duplicateField As cDocField In mcolDocFields
-                    mStoreFields.Add(duplicateField.sFieldName)
+                For Each oField As cDocField In mcolDocFields
+                    mStoreFields.Add(oField.sFieldName)
                 Next
             End If
             Return mStoreFields

@@ -41,7 +41,7 @@ Public Class cServer
     Public Function CompressIndex(strIndexLocation As String) As Boolean
         ' Compress the index and remove deleted documents.
 
-        Dim oReturnDL As JobErrorInfo = Nothing
+        Dim oErrors As JobErrorInfo = Nothing
         Dim oJ As IndexJob
         ' The folder path must end in a backslash so that later path joins land inside the index
         ' folder.
@@ -79,11 +79,11 @@ Public Class cServer
                 Return False
             End Try
 
-            oReturnDL = oJ.Errors
-            If oReturnDL.Count = 0 Then Exit Do
+            oErrors = oJ.Errors
+            If oErrors.Count = 0 Then Exit Do
 
             If nMem > 8191 Then
-                Try : oReturnDL.Dispose() : Catch : End Try
+                Try : oErrors.Dispose() : Catch : End Try
                 Try : oJ.Dispose() : Catch : End Try
                 Return False
             End If
@@ -91,9 +91,9 @@ Public Class cServer
             nMem += 512
         Loop
 
-        If oReturnDL IsNot Nothing Then
-            Try : oReturnDL.Dispose() : Catch : End Try
-            oReturnDL = Nothing
+        If oErrors IsNot Nothing Then
+            Try : oErrors.Dispose() : Catch : End Try
+            oErrors = Nothing
         End If
         If oJ IsNot Nothing Then
             Try : oJ.Dispose() : Catch : End Try
@@ -109,7 +109,7 @@ Public Class cServer
     ''' Otherwise it creates the index, and HomeDir, in that folder.
     ''' </summary>
     Public Function CheckIndex(strIndexLocation As String) As Boolean
-        Dim oReturnDL As JobErrorInfo = Nothing
+        Dim oErrors As JobErrorInfo = Nothing
         Dim oJ As IndexJob
         If Right(strIndexLocation, 1) <> "\" Then strIndexLocation += "\"
         If File.Exists(strIndexLocation + "index_a.ix") Then
@@ -148,11 +148,11 @@ Public Class cServer
                 Return False
             End Try
 
-            oReturnDL = oJ.Errors
-            If oReturnDL.Count = 0 Then Exit Do
+            oErrors = oJ.Errors
+            If oErrors.Count = 0 Then Exit Do
 
             If nMem > 8191 Then
-                Try : oReturnDL.Dispose() : Catch : End Try
+                Try : oErrors.Dispose() : Catch : End Try
                 Try : oJ.Dispose() : Catch : End Try
                 Return False
             End If
@@ -160,9 +160,9 @@ Public Class cServer
             nMem += 512
         Loop
 
-        If oReturnDL IsNot Nothing Then
-            Try : oReturnDL.Dispose() : Catch : End Try
-            oReturnDL = Nothing
+        If oErrors IsNot Nothing Then
+            Try : oErrors.Dispose() : Catch : End Try
+            oErrors = Nothing
         End If
         If oJ IsNot Nothing Then
             Try : oJ.Dispose() : Catch : End Try
@@ -177,7 +177,7 @@ Public Class cServer
     ''' compressing the index.
     ''' </summary>
     Function DeleteList(strIndexLocation As String, sDeleteList As String) As Boolean
-        Dim oReturnDL As JobErrorInfo = Nothing
+        Dim oErrors As JobErrorInfo = Nothing
         Dim oJ As IndexJob
         Try
             oJ = New IndexJob
@@ -220,13 +220,13 @@ Public Class cServer
                 End If
                 Return False
             End Try
-            oReturnDL = oJ.Errors
+            oErrors = oJ.Errors
             ' Error codes 16 and 0 count as success. Any other code starts another run with more
             ' memory.
             Dim bFound As Boolean = False
-            For nErr As Integer = 0 To oReturnDL.Count - 1
-                If (oReturnDL.Code(nErr) <> 16) And
-                        (oReturnDL.Code(nErr) <> 0) Then
+            For nErr As Integer = 0 To oErrors.Count - 1
+                If (oErrors.Code(nErr) <> 16) And
+                        (oErrors.Code(nErr) <> 0) Then
                     bFound = True
                 End If
             Next
@@ -234,7 +234,7 @@ Public Class cServer
             If Not bFound Then Exit Do
 
             If nMem > 8191 Then
-                Try : oReturnDL.Dispose() : Catch : End Try
+                Try : oErrors.Dispose() : Catch : End Try
                 Try : oJ.Dispose() : Catch : End Try
                 Return False
             End If
@@ -242,9 +242,9 @@ Public Class cServer
             nMem += 512
         Loop
 
-        If oReturnDL IsNot Nothing Then
-            Try : oReturnDL.Dispose() : Catch : End Try
-            oReturnDL = Nothing
+        If oErrors IsNot Nothing Then
+            Try : oErrors.Dispose() : Catch : End Try
+            oErrors = Nothing
         End If
         If oJ IsNot Nothing Then
             Try : oJ.Dispose() : Catch : End Try
@@ -260,7 +260,7 @@ Public Class cServer
     ''' False. Only the fields named in oDS.StoreFields are stored.
     ''' </summary>
     Public Function StoreDS(strIndexLocation As String, oDS As clsDS) As Boolean
-        Dim oReturnDL As JobErrorInfo = Nothing
+        Dim oErrors As JobErrorInfo = Nothing
         Dim oJ As IndexJob
         Try
             oJ = New IndexJob()
@@ -287,8 +287,8 @@ Public Class cServer
 
             oJ.DataSourceToIndex = oDS
             ' Stored fields must be added before Execute, which runs inside the retry loop.
-            For Each sIDX As String In oDS.StoreFields
-                oJ.StoredFields.Add(sIDX)
+            For Each sField As String In oDS.StoreFields
+                oJ.StoredFields.Add(sField)
             Next
         Catch ex As Exception
             If oJ IsNot Nothing Then
@@ -310,11 +310,11 @@ Public Class cServer
                 Return False
             End Try
 
-            oReturnDL = oJ.Errors
-            If oReturnDL.Count = 0 Then Exit Do
+            oErrors = oJ.Errors
+            If oErrors.Count = 0 Then Exit Do
 
             If nMem > 8191 Then
-                Try : oReturnDL.Dispose() : Catch : End Try
+                Try : oErrors.Dispose() : Catch : End Try
                 Try : oJ.Dispose() : Catch : End Try
                 Return False
             End If
@@ -322,9 +322,9 @@ Public Class cServer
             nMem += 512
         Loop
 
-        If oReturnDL IsNot Nothing Then
-            Try : oReturnDL.Dispose() : Catch : End Try
-            oReturnDL = Nothing
+        If oErrors IsNot Nothing Then
+            Try : oErrors.Dispose() : Catch : End Try
+            oErrors = Nothing
         End If
         If oJ IsNot Nothing Then
             Try : oJ.Dispose() : Catch : End Try
